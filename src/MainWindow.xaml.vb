@@ -201,6 +201,7 @@ Partial Public Class MainWindow
 
         AddHandler btnSelectColor.Click, AddressOf btnSelectColor_Click
         AddHandler sliderFontSize.ValueChanged, AddressOf sliderFontSize_ValueChanged
+        AddHandler overlayTextBox.TextChanged, Sub() UpdatePreview()
 
         thumbnailRect.Cursor = Cursors.SizeAll
 
