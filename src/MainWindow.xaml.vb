@@ -411,9 +411,10 @@ Partial Public Class MainWindow
         Dim cropX As Integer = Math.Max(0, CInt(centerX))
         Dim cropY As Integer = Math.Max(0, CInt(centerY))
 
-        ' Trims the crop at the bitmap's right and bottom edges.
-        Dim cropWidth As Integer = CInt(Math.Min(w, bmpSrc.PixelWidth - cropX))
-        Dim cropHeight As Integer = CInt(Math.Min(h, bmpSrc.PixelHeight - cropY))
+        ' Trims the crop by the selection's overhang past the bitmap's left and top edges, and at
+        ' the bitmap's right and bottom edges.
+        Dim cropWidth As Integer = CInt(Math.Min(w + Math.Min(0, centerX), bmpSrc.PixelWidth - cropX))
+        Dim cropHeight As Integer = CInt(Math.Min(h + Math.Min(0, centerY), bmpSrc.PixelHeight - cropY))
 
         ' The crop is empty when the selection lies wholly outside the image.
         If cropWidth <= 0 Or cropHeight <= 0 Then
@@ -429,8 +430,8 @@ Partial Public Class MainWindow
         Using dc = dv.RenderOpen()
             ' Covers the whole 256x256 frame so uncovered areas stay transparent.
             dc.DrawRectangle(System.Windows.Media.Brushes.Transparent, Nothing, New System.Windows.Rect(0, 0, 256, 256))
-            Dim remainX As Integer = 0
-            Dim remainY As Integer = 0
+            Dim remainX As Integer = CInt(Math.Max(0, -centerX) * imgScale)
+            Dim remainY As Integer = CInt(Math.Max(0, -centerY) * imgScale)
             ' Cropped pixels are scaled back up by imgScale, so a full crop fills the frame: 128
             ' image pixels at scale 2 give 256.
             Dim imageRect As New System.Windows.Rect(
