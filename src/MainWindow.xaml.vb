@@ -397,15 +397,19 @@ Partial Public Class MainWindow
         Dim imgTop As Double = Canvas.GetTop(img)
         Dim selCenterX As Double = canvasArea.ActualWidth / 2
         Dim selCenterY As Double = canvasArea.ActualHeight / 2
+        ' Canvas units per bitmap pixel: imgScale times 96 over the file's DPI, as img shows
+        ' the picture at its DPI. At 96 DPI this is imgScale.
+        Dim scaleX As Double = imgScale * bmpSrc.Width / bmpSrc.PixelWidth
+        Dim scaleY As Double = imgScale * bmpSrc.Height / bmpSrc.PixelHeight
 
         ' The selection's top-left (canvas centre minus half of the 256 square) is converted into
-        ' image pixels. Example: left -100, scale 2 gives (200 - 128 + 100) / 2 = 86.
-        Dim centerX As Double = (selCenterX - 128 - imgLeft) / imgScale
-        Dim centerY As Double = (selCenterY - 128 - imgTop) / imgScale
+        ' image pixels. Example: left -100, scale 2 at 96 DPI gives (200 - 128 + 100) / 2 = 86.
+        Dim centerX As Double = (selCenterX - 128 - imgLeft) / scaleX
+        Dim centerY As Double = (selCenterY - 128 - imgTop) / scaleY
 
         ' ピクセル単位で切り取り範囲を計算
-        Dim w As Double = SelectionSize / imgScale
-        Dim h As Double = SelectionSize / imgScale
+        Dim w As Double = SelectionSize / scaleX
+        Dim h As Double = SelectionSize / scaleY
 
         ' 結果をIntに変換
         Dim cropX As Integer = Math.Max(0, CInt(centerX))
@@ -430,15 +434,15 @@ Partial Public Class MainWindow
         Using dc = dv.RenderOpen()
             ' Covers the whole 256x256 frame so uncovered areas stay transparent.
             dc.DrawRectangle(System.Windows.Media.Brushes.Transparent, Nothing, New System.Windows.Rect(0, 0, 256, 256))
-            Dim remainX As Integer = CInt(Math.Max(0, -centerX) * imgScale)
-            Dim remainY As Integer = CInt(Math.Max(0, -centerY) * imgScale)
-            ' Cropped pixels are scaled back up by imgScale, so a full crop fills the frame: 128
-            ' image pixels at scale 2 give 256.
+            Dim remainX As Integer = CInt(Math.Max(0, -centerX) * scaleX)
+            Dim remainY As Integer = CInt(Math.Max(0, -centerY) * scaleY)
+            ' Cropped pixels are scaled back up by scaleX and scaleY, so a full crop fills the
+            ' frame: 128 image pixels at scale 2 and 96 DPI give 256.
             Dim imageRect As New System.Windows.Rect(
             CDbl(remainX),
             CDbl(remainY),
-            CDbl(cropWidth * imgScale),
-            CDbl(cropHeight * imgScale))
+            CDbl(cropWidth * scaleX),
+            CDbl(cropHeight * scaleY))
             dc.DrawImage(cropped, imageRect)
 
             If Not String.IsNullOrWhiteSpace(overlayTextBox.Text) Then
@@ -486,8 +490,9 @@ Partial Public Class MainWindow
         End If
         thumbnailRect.Visibility = Visibility.Visible
         Dim bmpSrc As BitmapSource = CType(img.Source, BitmapSource)
-        Dim origW As Integer = bmpSrc.PixelWidth
-        Dim origH As Integer = bmpSrc.PixelHeight
+        ' In canvas units at scale 1, as img and thumbnailImage show it, not in pixels.
+        Dim origW As Double = bmpSrc.Width
+        Dim origH As Double = bmpSrc.Height
         Dim canvasW As Double = 128 ' サムネイルキャンバスのサイズ
         Dim canvasH As Double = 72 ' サムネイルキャンバスのサイズ
         ' Uniform fit into the 128x72 thumbnail, matching how thumbnailImage draws it. Example: a
