@@ -560,19 +560,25 @@ Partial Public Class MainWindow
             ' サムネイルキャンバスから、ドラッグ中のマウス位置に合わせて矩形の左上を計算
             Dim newX = pos.X - thumbnailRect.Width / 2
             Dim newY = pos.Y - thumbnailRect.Height / 2
-            ' サムネイル矩形がキャンバス内に収まるようにクランプ
-            newX = Math.Max(0, Math.Min(thumbnailCanvas.ActualWidth - thumbnailRect.Width, newX))
-            newY = Math.Max(0, Math.Min(thumbnailCanvas.ActualHeight - thumbnailRect.Height, newY))
+            ' The picture is fitted uniformly and centred in the thumbnail, as in UpdateThumbnailRect.
+            Dim scaleThumb As Double = Math.Min(thumbnailCanvas.ActualWidth / img.Source.Width, thumbnailCanvas.ActualHeight / img.Source.Height)
+            Dim displayW As Double = img.Source.Width * scaleThumb
+            Dim displayH As Double = img.Source.Height * scaleThumb
+            Dim offsetX As Double = (thumbnailCanvas.ActualWidth - displayW) / 2
+            Dim offsetY As Double = (thumbnailCanvas.ActualHeight - displayH) / 2
+            ' サムネイル矩形が画像の描画領域内に収まるようにクランプ
+            newX = Math.Max(offsetX, Math.Min(offsetX + displayW - thumbnailRect.Width, newX))
+            newY = Math.Max(offsetY, Math.Min(offsetY + displayH - thumbnailRect.Height, newY))
             ' サムネイル矩形の表示位置更新
             Canvas.SetLeft(thumbnailRect, newX)
             Canvas.SetTop(thumbnailRect, newY)
-            ' 矩形の中央位置を正規化（0～1）
+            ' 矩形の中央位置を画像の描画領域に対して正規化（0～1）
             Dim bmpSrc As BitmapSource = CType(img.Source, BitmapSource)
-            Dim normalizedCenterX = (newX + thumbnailRect.Width / 2) / thumbnailCanvas.ActualWidth
-            Dim normalizedCenterY = (newY + thumbnailRect.Height / 2) / thumbnailCanvas.ActualHeight
-            ' 正規化した位置を実際の画像サイズのピクセル座標に変換
-            Dim imagePixelX = bmpSrc.PixelWidth * normalizedCenterX
-            Dim imagePixelY = bmpSrc.PixelHeight * normalizedCenterY
+            Dim normalizedCenterX = (newX + thumbnailRect.Width / 2 - offsetX) / displayW
+            Dim normalizedCenterY = (newY + thumbnailRect.Height / 2 - offsetY) / displayH
+            ' 正規化した位置を画像の座標（倍率1のキャンバス単位）に変換
+            Dim imagePixelX = bmpSrc.Width * normalizedCenterX
+            Dim imagePixelY = bmpSrc.Height * normalizedCenterY
             ' 画像の表示上の大きさ(ズーム後)に合わせてオフセット計算
             Dim displayCenterX = imagePixelX * imgScale
             Dim displayCenterY = imagePixelY * imgScale
