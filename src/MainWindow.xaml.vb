@@ -219,6 +219,8 @@ Partial Public Class MainWindow
             img.RenderTransform = New ScaleTransform(imgScale, imgScale)
             Canvas.SetLeft(img, imgOffset.X)
             Canvas.SetTop(img, imgOffset.Y)
+            ' Moves the slider and its percent back to 100% with the new picture's scale.
+            sliderZoom.Value = imgScale
             CenterSelectionRect()
             UpdatePreview() ' プレビュー初期化
             thumbnailImage.Source = img.Source
