@@ -274,9 +274,10 @@ Partial Public Class MainWindow
                 ' The stream must be rewound before the Bitmap reads it. GDI+ needs the stream
                 ' open while the bitmap is used, so saving stays inside the Using block.
                 ms.Position = 0
-                Dim bmp As New System.Drawing.Bitmap(ms)
-                ' アイコン保存
-                IconConverter.SaveAsIcon(bmp, dlg.FileName)
+                Using bmp As New System.Drawing.Bitmap(ms)
+                    ' アイコン保存
+                    IconConverter.SaveAsIcon(bmp, dlg.FileName)
+                End Using
             End Using
             MessageBox.Show("アイコン保存完了")
         End If
