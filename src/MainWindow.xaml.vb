@@ -407,21 +407,21 @@ Partial Public Class MainWindow
 
         ' The selection's top-left (canvas centre minus half of the 256 square) is converted into
         ' image pixels. Example: left -100, scale 2 at 96 DPI gives (200 - 128 + 100) / 2 = 86.
-        Dim centerX As Double = (selCenterX - 128 - imgLeft) / scaleX
-        Dim centerY As Double = (selCenterY - 128 - imgTop) / scaleY
+        Dim selectionLeft As Double = (selCenterX - 128 - imgLeft) / scaleX
+        Dim selectionTop As Double = (selCenterY - 128 - imgTop) / scaleY
 
         ' ピクセル単位で切り取り範囲を計算
         Dim w As Double = SelectionSize / scaleX
         Dim h As Double = SelectionSize / scaleY
 
         ' 結果をIntに変換
-        Dim cropX As Integer = Math.Max(0, CInt(centerX))
-        Dim cropY As Integer = Math.Max(0, CInt(centerY))
+        Dim cropX As Integer = Math.Max(0, CInt(selectionLeft))
+        Dim cropY As Integer = Math.Max(0, CInt(selectionTop))
 
         ' Trims the crop by the selection's overhang past the bitmap's left and top edges, and at
         ' the bitmap's right and bottom edges.
-        Dim cropWidth As Integer = CInt(Math.Min(w + Math.Min(0, centerX), bmpSrc.PixelWidth - cropX))
-        Dim cropHeight As Integer = CInt(Math.Min(h + Math.Min(0, centerY), bmpSrc.PixelHeight - cropY))
+        Dim cropWidth As Integer = CInt(Math.Min(w + Math.Min(0, selectionLeft), bmpSrc.PixelWidth - cropX))
+        Dim cropHeight As Integer = CInt(Math.Min(h + Math.Min(0, selectionTop), bmpSrc.PixelHeight - cropY))
 
         ' The crop is empty when the selection lies wholly outside the image.
         If cropWidth <= 0 Or cropHeight <= 0 Then
@@ -437,13 +437,13 @@ Partial Public Class MainWindow
         Using dc = dv.RenderOpen()
             ' Covers the whole 256x256 frame so uncovered areas stay transparent.
             dc.DrawRectangle(System.Windows.Media.Brushes.Transparent, Nothing, New System.Windows.Rect(0, 0, 256, 256))
-            Dim remainX As Integer = CInt(Math.Max(0, -centerX) * scaleX)
-            Dim remainY As Integer = CInt(Math.Max(0, -centerY) * scaleY)
+            Dim overhangX As Integer = CInt(Math.Max(0, -selectionLeft) * scaleX)
+            Dim overhangY As Integer = CInt(Math.Max(0, -selectionTop) * scaleY)
             ' Cropped pixels are scaled back up by scaleX and scaleY, so a full crop fills the
             ' frame: 128 image pixels at scale 2 and 96 DPI give 256.
             Dim imageRect As New System.Windows.Rect(
-            CDbl(remainX),
-            CDbl(remainY),
+            CDbl(overhangX),
+            CDbl(overhangY),
             CDbl(cropWidth * scaleX),
             CDbl(cropHeight * scaleY))
             dc.DrawImage(cropped, imageRect)
@@ -507,19 +507,17 @@ Partial Public Class MainWindow
         Dim offsetX As Double = (canvasW - displayW) / 2
         Dim offsetY As Double = (canvasH - displayH) / 2
         ' キャンバス中央の座標を取得
-        Dim imgCenterX As Double = canvasArea.ActualWidth / 2
-        Dim imgCenterY As Double = canvasArea.ActualHeight / 2
-        ' 画像座標系でのセンター座標を計算
-        Dim centerXOld As Double = (imgCenterX - 128 - Canvas.GetLeft(img)) / imgScale
-        Dim centerYOld As Double = (imgCenterY - 128 - Canvas.GetTop(img)) / imgScale
-        Dim centerX = centerXOld
-        Dim centerY = centerYOld
+        Dim selCenterX As Double = canvasArea.ActualWidth / 2
+        Dim selCenterY As Double = canvasArea.ActualHeight / 2
+        ' 画像座標系での選択枠の左上座標を計算
+        Dim selectionLeft As Double = (selCenterX - 128 - Canvas.GetLeft(img)) / imgScale
+        Dim selectionTop As Double = (selCenterY - 128 - Canvas.GetTop(img)) / imgScale
         ' 切り取り領域サイズ
         Dim w As Double = SelectionSize / imgScale
         Dim h As Double = SelectionSize / imgScale
         ' サムネイルキャンバス上でのRectangleの位置と大きさ
-        Dim rectX As Double = offsetX + (centerX * scaleThumb)
-        Dim rectY As Double = offsetY + (centerY * scaleThumb)
+        Dim rectX As Double = offsetX + (selectionLeft * scaleThumb)
+        Dim rectY As Double = offsetY + (selectionTop * scaleThumb)
         Dim rectW As Double = w * scaleThumb
         Dim rectH As Double = h * scaleThumb
         ' クランプ（サムネイル矩形が描画領域の左上隅を超えないように）
@@ -580,11 +578,11 @@ Partial Public Class MainWindow
             Dim normalizedCenterX = (newX + thumbnailRect.Width / 2 - offsetX) / displayW
             Dim normalizedCenterY = (newY + thumbnailRect.Height / 2 - offsetY) / displayH
             ' 正規化した位置を画像の座標（倍率1のキャンバス単位）に変換
-            Dim imagePixelX = bmpSrc.Width * normalizedCenterX
-            Dim imagePixelY = bmpSrc.Height * normalizedCenterY
+            Dim imageX = bmpSrc.Width * normalizedCenterX
+            Dim imageY = bmpSrc.Height * normalizedCenterY
             ' 画像の表示上の大きさ(ズーム後)に合わせてオフセット計算
-            Dim displayCenterX = imagePixelX * imgScale
-            Dim displayCenterY = imagePixelY * imgScale
+            Dim displayCenterX = imageX * imgScale
+            Dim displayCenterY = imageY * imgScale
             ' 赤枠（キャンバスの中央）に対応する画像位置になるようオフセット計算
             imgOffset.X = canvasArea.ActualWidth / 2 - displayCenterX
             imgOffset.Y = canvasArea.ActualHeight / 2 - displayCenterY
