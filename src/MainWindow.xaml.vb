@@ -442,10 +442,10 @@ Partial Public Class MainWindow
             ' Cropped pixels are scaled back up by scaleX and scaleY, so a full crop fills the
             ' frame: 128 image pixels at scale 2 and 96 DPI give 256.
             Dim imageRect As New System.Windows.Rect(
-            CDbl(overhangX),
-            CDbl(overhangY),
-            CDbl(cropWidth * scaleX),
-            CDbl(cropHeight * scaleY))
+            overhangX,
+            overhangY,
+            cropWidth * scaleX,
+            cropHeight * scaleY)
             dc.DrawImage(cropped, imageRect)
 
             If Not String.IsNullOrWhiteSpace(overlayTextBox.Text) Then
