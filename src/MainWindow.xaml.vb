@@ -407,8 +407,8 @@ Partial Public Class MainWindow
 
         ' The selection's top-left (canvas centre minus half of the 256 square) is converted into
         ' image pixels. Example: left -100, scale 2 at 96 DPI gives (200 - 128 + 100) / 2 = 86.
-        Dim selectionLeft As Double = (selCenterX - 128 - imgLeft) / scaleX
-        Dim selectionTop As Double = (selCenterY - 128 - imgTop) / scaleY
+        Dim selectionLeft As Double = (selCenterX - SelectionSize / 2 - imgLeft) / scaleX
+        Dim selectionTop As Double = (selCenterY - SelectionSize / 2 - imgTop) / scaleY
 
         ' ピクセル単位で切り取り範囲を計算
         Dim w As Double = SelectionSize / scaleX
@@ -436,7 +436,7 @@ Partial Public Class MainWindow
         Dim dv As New DrawingVisual()
         Using dc = dv.RenderOpen()
             ' Covers the whole 256x256 frame so uncovered areas stay transparent.
-            dc.DrawRectangle(System.Windows.Media.Brushes.Transparent, Nothing, New System.Windows.Rect(0, 0, 256, 256))
+            dc.DrawRectangle(System.Windows.Media.Brushes.Transparent, Nothing, New System.Windows.Rect(0, 0, SelectionSize, SelectionSize))
             Dim overhangX As Integer = CInt(Math.Max(0, -selectionLeft) * scaleX)
             Dim overhangY As Integer = CInt(Math.Max(0, -selectionTop) * scaleY)
             ' Cropped pixels are scaled back up by scaleX and scaleY, so a full crop fills the
@@ -510,8 +510,8 @@ Partial Public Class MainWindow
         Dim selCenterX As Double = canvasArea.ActualWidth / 2
         Dim selCenterY As Double = canvasArea.ActualHeight / 2
         ' 画像座標系での選択枠の左上座標を計算
-        Dim selectionLeft As Double = (selCenterX - 128 - Canvas.GetLeft(img)) / imgScale
-        Dim selectionTop As Double = (selCenterY - 128 - Canvas.GetTop(img)) / imgScale
+        Dim selectionLeft As Double = (selCenterX - SelectionSize / 2 - Canvas.GetLeft(img)) / imgScale
+        Dim selectionTop As Double = (selCenterY - SelectionSize / 2 - Canvas.GetTop(img)) / imgScale
         ' 切り取り領域サイズ
         Dim w As Double = SelectionSize / imgScale
         Dim h As Double = SelectionSize / imgScale
