@@ -330,7 +330,7 @@ Partial Public Class MainWindow
         ' Each wheel notch scales by 10% whatever the Delta size. The result is clamped to the
         ' slider's 0.05 to 5.0 range.
         Dim newScale As Double = If(e.Delta > 0, imgScale * 1.1, imgScale / 1.1)
-        newScale = Math.Max(0.05, Math.Min(5.0, newScale))
+        newScale = Math.Max(sliderZoom.Minimum, Math.Min(sliderZoom.Maximum, newScale))
 
         ' ズーム中心はキャンバスの中心
         Dim center As Point = New Point(canvasArea.ActualWidth / 2, canvasArea.ActualHeight / 2)
