@@ -492,10 +492,9 @@ Partial Public Class MainWindow
             Return
         End If
         thumbnailRect.Visibility = Visibility.Visible
-        Dim bmpSrc As BitmapSource = CType(img.Source, BitmapSource)
         ' In canvas units at scale 1, as img and thumbnailImage show it, not in pixels.
-        Dim origW As Double = bmpSrc.Width
-        Dim origH As Double = bmpSrc.Height
+        Dim origW As Double = img.Source.Width
+        Dim origH As Double = img.Source.Height
         Dim canvasW As Double = 128 ' サムネイルキャンバスのサイズ
         Dim canvasH As Double = 72 ' サムネイルキャンバスのサイズ
         ' Uniform fit into the 128x72 thumbnail, matching how thumbnailImage draws it. Example: a
@@ -574,12 +573,11 @@ Partial Public Class MainWindow
             Canvas.SetLeft(thumbnailRect, newX)
             Canvas.SetTop(thumbnailRect, newY)
             ' 矩形の中央位置を画像の描画領域に対して正規化（0～1）
-            Dim bmpSrc As BitmapSource = CType(img.Source, BitmapSource)
             Dim normalizedCenterX = (newX + thumbnailRect.Width / 2 - offsetX) / displayW
             Dim normalizedCenterY = (newY + thumbnailRect.Height / 2 - offsetY) / displayH
             ' 正規化した位置を画像の座標（倍率1のキャンバス単位）に変換
-            Dim imageX = bmpSrc.Width * normalizedCenterX
-            Dim imageY = bmpSrc.Height * normalizedCenterY
+            Dim imageX = img.Source.Width * normalizedCenterX
+            Dim imageY = img.Source.Height * normalizedCenterY
             ' 画像の表示上の大きさ(ズーム後)に合わせてオフセット計算
             Dim displayCenterX = imageX * imgScale
             Dim displayCenterY = imageY * imgScale
