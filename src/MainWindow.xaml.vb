@@ -495,8 +495,8 @@ Partial Public Class MainWindow
         ' In canvas units at scale 1, as img and thumbnailImage show it, not in pixels.
         Dim origW As Double = img.Source.Width
         Dim origH As Double = img.Source.Height
-        Dim canvasW As Double = 128 ' サムネイルキャンバスのサイズ
-        Dim canvasH As Double = 72 ' サムネイルキャンバスのサイズ
+        Dim canvasW As Double = thumbnailCanvas.Width ' サムネイルキャンバスのサイズ
+        Dim canvasH As Double = thumbnailCanvas.Height ' サムネイルキャンバスのサイズ
         ' Uniform fit into the 128x72 thumbnail, matching how thumbnailImage draws it. Example: a
         ' 1000x1000 image gets scale 0.072, is shown 72x72, and has offsetX 28.
         Dim scaleThumb As Double = Math.Min(canvasW / origW, canvasH / origH)
